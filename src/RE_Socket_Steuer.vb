@@ -420,7 +420,7 @@ Public Class RE_Socket_Steuer
     ''' Returns True only when byte 0 and byte 19 are both 13. And evaluates both sides, so an array
     ''' shorter than 20 bytes throws and the result stays False.
     ''' </summary>
-    Private Shared Function isFrame(ByVal frame() As Byte) As Boolean
+    Friend Shared Function isFrame(ByVal frame() As Byte) As Boolean
 
         Try
             isFrame = False
