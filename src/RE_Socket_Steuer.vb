@@ -51,7 +51,11 @@ Public Class RE_Socket_Sender
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-
+        'Verbindung zu Java schließen
+        Try
+            If client IsNot Nothing Then client.Close()
+        Catch ex As Exception
+        End Try
     End Sub
 
 
