@@ -353,7 +353,7 @@ Public Class RE_Socket_Steuer
 
                 Console.WriteLine(ex.StackTrace)
             End Try
-            If handler.Connected Then
+            If handler.Connected AndAlso bytesRead > 0 Then
 
                 ' Only the first byte of each read is tested, so any read starting with "c" counts
                 ' as a status query. The "c" reply is sent only while RE_Com.gefunden is True;
