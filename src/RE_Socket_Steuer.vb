@@ -166,9 +166,7 @@ Public Class RE_Socket_Sender
                 New AsyncCallback(AddressOf ReceiveCallback), state)
         Else
             ' All the data has arrived; put it in response.
-            If state.sb.Length > 1 Then
-                ' Reached only when more than one character arrived, so a one-character reply
-                ' leaves response at its previous value.
+            If state.sb.Length > 0 Then
                 response = state.sb.ToString()
             End If
             ' Signal that all bytes have been received.
