@@ -1,0 +1,28 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+
+'Die Klassen teilen Shared-Zustand und feste Ports: Tests nacheinander
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Module Hilfe
+
+    'Adresse dieses Rechners, wie sie die Bridge verwendet
+    Function hostAdresse() As IPAddress
+        Return Dns.GetHostEntry(Dns.GetHostName()).AddressList(0)
+    End Function
+
+    'Liest genau anzahl Bytes
+    Function lies(ByVal strom As Stream, ByVal anzahl As Integer) As Byte()
+        Dim puffer(anzahl - 1) As Byte
+        Dim gelesen As Integer = 0
+        While gelesen < anzahl
+            Dim n As Integer = strom.Read(puffer, gelesen, anzahl - gelesen)
+            If n = 0 Then Throw New EndOfStreamException()
+            gelesen += n
+        End While
+        Return puffer
+    End Function
+
+End Module
