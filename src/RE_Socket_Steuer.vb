@@ -41,7 +41,8 @@ Public Class RE_Socket_Sender
 
         ' Establish the remote endpoint for the socket.
         ipHostInfo = Dns.GetHostEntry(Dns.GetHostName())
-        ipAddr = ipHostInfo.AddressList(0)
+        'Die erste IPv4-Adresse, denn der Socket wird mit InterNetwork angelegt
+        ipAddr = Array.Find(ipHostInfo.AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork)
         remoteEP = New IPEndPoint(ipAddr, port)
 
     End Sub
@@ -71,6 +72,11 @@ Public Class RE_Socket_Sender
             New AsyncCallback(AddressOf ConnectCallback), client)
         ' Each step blocks the calling thread until its callback sets the matching event.
         connectDone.WaitOne()
+        'Ohne Verbindung zu Java endet der Sender
+        If Not client.Connected Then
+            connectDone.Reset()
+            Return
+        End If
 
         ' Send test data to the remote device.
         Send(client, New Byte() {0, 1, 2, 3})
@@ -116,8 +122,10 @@ Public Class RE_Socket_Sender
 
             ' Signal that the connection has been made.
             connectDone.Set()
-        Catch
-
+        Catch ex As Exception
+            'Keine Verbindung: Main wartet nicht ewig
+            Console.WriteLine("Connect failed : {0}", ex.Message)
+            connectDone.Set()
         End Try
 
 
@@ -133,6 +141,7 @@ Public Class RE_Socket_Sender
             client.BeginReceive(state.buffer, 0, StateObject2.BufferSize, 0, _
                  New AsyncCallback(AddressOf ReceiveCallback), state)
         Catch ex As Exception
+            receiveDone.Set()
         End Try
     End Sub 'Receive
 
@@ -186,6 +195,8 @@ Public Class RE_Socket_Sender
             client.BeginSend(byteData, 0, byteData.Length, 0, _
             New AsyncCallback(AddressOf SendCallback), client)
         Catch ex As Exception
+            Console.WriteLine("Send failed : {0}", ex.Message)
+            sendDone.Set()
         End Try
     End Sub 'Send
 
@@ -195,7 +206,11 @@ Public Class RE_Socket_Sender
 
 
         ' Complete sending the data to the remote device.
-        Dim bytesSent As Integer = client.EndSend(ar)
+        Try
+            Dim bytesSent As Integer = client.EndSend(ar)
+        Catch ex As Exception
+            Console.WriteLine("Send failed : {0}", ex.Message)
+        End Try
 
 
         ' Signal that all bytes have been sent.

@@ -10,7 +10,7 @@ Module Hilfe
 
     'Adresse dieses Rechners, wie sie die Bridge verwendet
     Function hostAdresse() As IPAddress
-        Return Dns.GetHostEntry(Dns.GetHostName()).AddressList(0)
+        Return Array.Find(Dns.GetHostEntry(Dns.GetHostName()).AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork)
     End Function
 
     'Liest genau anzahl Bytes

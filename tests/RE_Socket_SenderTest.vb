@@ -9,11 +9,17 @@ Public Class RE_Socket_SenderTest
     <Fact>
     Public Sub SenderVerbindetSendetUndZeigtAntwort()
         Dim java As New TcpListener(hostAdresse(), 11001)
-        java.Start()
         Dim konsole As TextWriter = Console.Out
         Dim ausgabe As New StringWriter()
         Console.SetOut(TextWriter.Synchronized(ausgabe))
         Try
+            'Java hört nicht: Main wartet nicht ewig
+            Dim ohneJava As New RE_Socket_Sender()
+            Dim ohneJavaThread As New Thread(AddressOf ohneJava.StarteSender) With {.IsBackground = True}
+            ohneJavaThread.Start()
+            Assert.True(ohneJavaThread.Join(5000))
+
+            java.Start()
             Dim sender As New RE_Socket_Sender()
             Dim senderThread As New Thread(AddressOf sender.StarteSender) With {.IsBackground = True}
             senderThread.Start()
@@ -31,6 +37,10 @@ Public Class RE_Socket_SenderTest
             End Using
             Assert.True(senderThread.Join(5000))
             Assert.Contains("Response received : x" & Environment.NewLine, ausgabe.ToString())
+
+            'Nach dem Schließen geht ein Frame nicht still verloren
+            sender.sendFrameToJava(New Byte(19) {})
+            Assert.Contains("Send failed", ausgabe.ToString())
 
             'destroy() schließt die Verbindung
             sender.client = New TcpClient(hostAdresse().ToString(), 11001).Client
