@@ -299,8 +299,10 @@ Public Class RE_Socket_Steuer
                 ' Wait until a connection is made before continuing.
                 allDone.WaitOne()
             End While
+            listener.Close()
 
         Catch ex As Exception
+            Console.WriteLine("Steuer failed : {0}", ex.Message)
         End Try
 
     End Sub
@@ -394,6 +396,9 @@ Public Class RE_Socket_Steuer
                     End Try
                 End Try
 
+            Else
+                'Client gegangen: Verbindung schließen
+                handler.Close()
             End If
         Catch ex As Exception
 
