@@ -10,7 +10,7 @@ Public Class RE_Socket_Sender
     ''' <summary>
     ''' buffer(1) declares two bytes, but each read fills at most BufferSize, which is one byte.
     ''' </summary>
-    Public Class StateObject2
+    Public Class SenderZustand
         ' Client  socket.
         Public workSocket As Socket = Nothing
         ' Size of receive buffer.
@@ -133,12 +133,12 @@ Public Class RE_Socket_Sender
 
     Private Shared Sub Receive(ByVal client As Socket)
         ' Create the state object.
-        Dim state As New StateObject2
+        Dim state As New SenderZustand
         state.workSocket = client
 
         ' Begin receiving the data from the remote device.
         Try
-            client.BeginReceive(state.buffer, 0, StateObject2.BufferSize, 0, _
+            client.BeginReceive(state.buffer, 0, SenderZustand.BufferSize, 0, _
                  New AsyncCallback(AddressOf ReceiveCallback), state)
         Catch ex As Exception
             receiveDone.Set()
@@ -153,7 +153,7 @@ Public Class RE_Socket_Sender
     Private Shared Sub ReceiveCallback(ByVal ar As IAsyncResult)
         ' Retrieve the state object and the client socket 
         ' from the asynchronous state object.
-        Dim state As StateObject2 = CType(ar.AsyncState, StateObject2)
+        Dim state As SenderZustand = CType(ar.AsyncState, SenderZustand)
         Dim client As Socket = state.workSocket
 
         ' Read data from the remote device.
@@ -171,7 +171,7 @@ Public Class RE_Socket_Sender
 
             ' Get the rest of the data.
 
-            client.BeginReceive(state.buffer, 0, StateObject2.BufferSize, 0, _
+            client.BeginReceive(state.buffer, 0, SenderZustand.BufferSize, 0, _
                 New AsyncCallback(AddressOf ReceiveCallback), state)
         Else
             ' All the data has arrived; put it in response.
@@ -233,7 +233,7 @@ Public Class RE_Socket_Sender
 End Class
 
 'Zustandsobjekt für das Empfangen
-Public Class StateObject4
+Public Class SteuerZustand
     ' Client  socket.
     Public workSocket As Socket = Nothing
     ' Size of receive buffer.
@@ -327,11 +327,11 @@ Public Class RE_Socket_Steuer
             Dim handler As Socket = listener.EndAccept(ar)
 
             ' Create the state object.
-            Dim state As New StateObject4
+            Dim state As New SteuerZustand
             Console.WriteLine("Steuer Connected...")
             state.workSocket = handler
             Try
-                handler.BeginReceive(state.buffer, 0, StateObject4.BufferSize, SocketFlags.None, _
+                handler.BeginReceive(state.buffer, 0, SteuerZustand.BufferSize, SocketFlags.None, _
                     New AsyncCallback(AddressOf ReadCallback), state)
             Catch ex As Exception
                 ' Setting ende makes the accept loop stop on its next pass.
@@ -356,7 +356,7 @@ Public Class RE_Socket_Steuer
 
             ' Retrieve the state object and the handler socket
             ' from the asynchronous state object.
-            Dim state As StateObject4 = CType(ar.AsyncState, StateObject4)
+            Dim state As SteuerZustand = CType(ar.AsyncState, SteuerZustand)
             Dim handler As Socket = state.workSocket
             handler.SendBufferSize = 1024
             ' Read data from the client socket. 
@@ -383,7 +383,7 @@ Public Class RE_Socket_Steuer
 
                     ' Re-arms the receive on the same state object, so each read overwrites the
                     ' buffer of the one before.
-                    handler.BeginReceive(state.buffer, 0, StateObject4.BufferSize, SocketFlags.None, _
+                    handler.BeginReceive(state.buffer, 0, SteuerZustand.BufferSize, SocketFlags.None, _
                         New AsyncCallback(AddressOf ReadCallback), state)
                 Catch ex As Exception
                     ende = True
