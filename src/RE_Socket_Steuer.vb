@@ -30,7 +30,7 @@ Public Class RE_Socket_Sender
     Private Shared receiveDone As New ManualResetEvent(False)
 
     ' The response from the remote device.
-    Private Shared response As [String] = [String].Empty
+    Private Shared response As String = String.Empty
 
     Public client As Socket
     Private ipHostInfo As IPHostEntry
@@ -188,11 +188,9 @@ Public Class RE_Socket_Sender
 
     Public Sub Send(ByVal client As Socket, ByVal data() As Byte)
 
-        Dim byteData() As Byte = data
-
         ' Begin sending the data to the remote device.
         Try
-            client.BeginSend(byteData, 0, byteData.Length, 0, _
+            client.BeginSend(data, 0, data.Length, 0, _
             New AsyncCallback(AddressOf SendCallback), client)
         Catch ex As Exception
             Console.WriteLine("Send failed : {0}", ex.Message)
@@ -207,7 +205,7 @@ Public Class RE_Socket_Sender
 
         ' Complete sending the data to the remote device.
         Try
-            Dim bytesSent As Integer = client.EndSend(ar)
+            client.EndSend(ar)
         Catch ex As Exception
             Console.WriteLine("Send failed : {0}", ex.Message)
         End Try
@@ -352,8 +350,6 @@ Public Class RE_Socket_Steuer
 
     Public Shared Sub ReadCallback(ByVal ar As IAsyncResult)
         Try
-            Dim zustand As Byte() = New Byte(19) {}
-
             ' Retrieve the state object and the handler socket
             ' from the asynchronous state object.
             Dim state As SteuerZustand = CType(ar.AsyncState, SteuerZustand)
@@ -431,7 +427,7 @@ Public Class RE_Socket_Steuer
             Dim handler As Socket = CType(ar.AsyncState, Socket)
 
             ' Complete sending the data to the remote device.
-            Dim bytesSent As Integer = handler.EndSend(ar)
+            handler.EndSend(ar)
 
         Catch ex As Exception
 
