@@ -8,7 +8,7 @@ Public Class RE_Socket_Sender
     Implements IDisposable
 
     ''' <summary>
-    ''' buffer(1) declares two bytes, but each read fills at most BufferSize, which is one byte.
+    ''' buffer(BufferSize) declares two bytes, but each read fills at most BufferSize, which is one byte.
     ''' </summary>
     Public Class SenderZustand
         ' Client  socket.
@@ -16,7 +16,7 @@ Public Class RE_Socket_Sender
         ' Size of receive buffer.
         Public Const BufferSize As Integer = 1
         ' Receive buffer.
-        Public buffer(1) As Byte
+        Public buffer(BufferSize) As Byte
         ' Received data string.
         Public sb As New Text.StringBuilder
     End Class
@@ -237,7 +237,7 @@ Public Class SteuerZustand
     ' Size of receive buffer.
     Public Const BufferSize As Integer = 20
     ' Receive buffer.
-    Public buffer(20) As Byte
+    Public buffer(BufferSize) As Byte
     ' Received data string.
     Public sb As New Text.StringBuilder
 End Class
