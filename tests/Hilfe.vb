@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Threading
 Imports Xunit
 
 'Die Klassen teilen Shared-Zustand und feste Ports: Tests nacheinander
@@ -11,6 +12,13 @@ Module Hilfe
     'Adresse dieses Rechners, wie sie die Bridge verwendet
     Function hostAdresse() As IPAddress
         Return Array.Find(Dns.GetHostEntry(Dns.GetHostName()).AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork)
+    End Function
+
+    'Startet arbeit in einem Hintergrund-Thread
+    Function imHintergrund(ByVal arbeit As ThreadStart) As Thread
+        Dim faden As New Thread(arbeit) With {.IsBackground = True}
+        faden.Start()
+        Return faden
     End Function
 
     'Liest genau anzahl Bytes

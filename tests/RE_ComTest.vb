@@ -32,8 +32,7 @@ Public Class RE_ComTest
         Dim geraet As Process = starteGeraet("/tmp/ttyRETest", "frame eins")
         Try
             Dim sender As New RE_Socket_Sender()
-            Dim senderThread As New Thread(AddressOf sender.StarteSender) With {.IsBackground = True}
-            senderThread.Start()
+            Dim senderThread As Thread = imHintergrund(AddressOf sender.StarteSender)
             Using verbindung As TcpClient = java.AcceptTcpClient()
                 Dim strom As NetworkStream = verbindung.GetStream()
                 strom.ReadTimeout = 10000
@@ -41,8 +40,7 @@ Public Class RE_ComTest
 
                 'Der stumme Port wird übersprungen, der Frame des Geräts kommt bei Java an
                 Dim com As New RE_Com(sender, New String() {"/tmp/ttyRETestStumm", "/tmp/ttyRETest"})
-                Dim comThread As New Thread(AddressOf com.Starte) With {.IsBackground = True}
-                comThread.Start()
+                Dim comThread As Thread = imHintergrund(AddressOf com.Starte)
                 Assert.Equal(Text.Encoding.ASCII.GetBytes(vbCr & "frame eins        " & vbCr), lies(strom, 20))
                 Assert.True(RE_Com.gefunden)
 

@@ -15,14 +15,12 @@ Public Class RE_Socket_SenderTest
         Try
             'Java hört nicht: Main wartet nicht ewig
             Dim ohneJava As New RE_Socket_Sender()
-            Dim ohneJavaThread As New Thread(AddressOf ohneJava.StarteSender) With {.IsBackground = True}
-            ohneJavaThread.Start()
+            Dim ohneJavaThread As Thread = imHintergrund(AddressOf ohneJava.StarteSender)
             Assert.True(ohneJavaThread.Join(5000))
 
             java.Start()
             Dim sender As New RE_Socket_Sender()
-            Dim senderThread As New Thread(AddressOf sender.StarteSender) With {.IsBackground = True}
-            senderThread.Start()
+            Dim senderThread As Thread = imHintergrund(AddressOf sender.StarteSender)
             Using verbindung As TcpClient = java.AcceptTcpClient()
                 Dim strom As NetworkStream = verbindung.GetStream()
                 strom.ReadTimeout = 5000

@@ -30,8 +30,7 @@ Public Class RE_Socket_SteuerTest
     Public Sub StatusAbfrageAufPort61000()
         RE_Com.gefunden = False
         Dim steuer As New RE_Socket_Steuer()
-        Dim steuerThread As New Thread(AddressOf steuer.Starte) With {.IsBackground = True}
-        steuerThread.Start()
+        Dim steuerThread As Thread = imHintergrund(AddressOf steuer.Starte)
 
         'Gerät nicht gefunden: keine Antwort; der Client geht, die Bridge lebt weiter
         Dim ohneGeraet As Socket = verbinde()
